@@ -9,4 +9,6 @@ Module BTCore
   ''' </summary>
   Public cCNN As Object                    'Declared Object Clsss version of which we are using
   Public cINI As clsIni = New clsIni       'Declared Object of the INI class used for initialization of variables
+  Public cFrmBTErr As New frmBTErr
+  Public fNetworkError As frmNetworkError
 End Module

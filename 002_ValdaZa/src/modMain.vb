@@ -2,7 +2,6 @@ Imports System.IO
 Imports System.Security.AccessControl
 
 Module modMain
-    Public cFrmBTErr As New frmBTErr
     Public MMStatus As Label
     Public cConfig As clsDataSet
     Public cSecUser As clsDataSet
@@ -12,7 +11,6 @@ Module modMain
     Public gDatabase As String
     Public gProcessID As String
 	Public cLORLEVONav As Object
-	Public fNetworkError As frmNetworkError
 	Public ProgramDir As String
     Public BinPath As String
     Public IniPath As String
