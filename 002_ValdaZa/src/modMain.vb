@@ -57,7 +57,7 @@ Module modMain
 
     Public Sub MMGetLatest()
         If MMGetLatest(Application.StartupPath & "\", "ValdaZa", "EXE") Then
-            If MMGetLatest(BinPath, "LORLEVONav", "DLL") Then
+            If MMGetLatest(BinPath, "SMXNAV", "DLL") Then
             End If
         End If
     End Sub
@@ -108,7 +108,7 @@ Module modMain
             lProgramRow = lDataSet.Tables(0).Rows(0)
 
             lProgram = lProgramRow("Program")
-            lLength = UBound(lProgram)
+            lLength = lProgram.Length
 
 			If pExt = "EXE" Then
 				lFileName = pPath & pProgram & ".NEW"

@@ -1,0 +1,29 @@
+#!/usr/bin/env bash
+# Starts ValdaZa with its stand-ins: builds, starts the SQL Server stand-in on the port that the
+# Mellafen.ini beside ValdaZa.exe names, seeds the user and the programs, puts the navigator stand-in where
+# the loader looks for it, then runs the loader. Any argument is passed on (a profile section).
+set -euo pipefail
+cd "$(dirname "$0")"
+dotnet build Mellafen.slnx -nologo -v q
+out=002_ValdaZa/src/bin/Debug/net48
+nav=stubs/SMXNAV/bin/Debug/net48/SMXNAV.dll
+work=$(mktemp -d)
+setting() { sed -n "s/^$1=//p" $out/Mellafen.ini | head -1 | tr -d '\r'; }
+cnn=$(setting CNN)
+server=$(sed -n 's/.*server=\([^;]*\);.*/\1/p' <<< "$cnn")
+database=$(sed -n 's/.*database=\([^;]*\);.*/\1/p' <<< "$cnn")
+
+mono stubs/SqlServer/bin/Debug/net48/SqlServer.exe "${server#*,}" "$work/Mellafen.db" 002_ValdaZa/sql/Mellafen.sql &
+sqlpid=$!
+trap 'kill $sqlpid 2>/dev/null; rm -rf "$work"' EXIT
+until (: > "/dev/tcp/127.0.0.1/${server#*,}") 2> /dev/null; do sleep 0.2; done
+sqlite3 "$work/Mellafen.db" ".parameter set @user '$(setting LASTUSER)'" ".parameter set @nav '$nav'" ".parameter set @exe '$out/ValdaZa.exe'" \
+  "INSERT INTO SecUser (UserID, BinPath) VALUES (@user, 'PRODUCTION');
+   INSERT INTO Programs VALUES ('PRODUCTION', 'SMXNAV', 'ACTIVE', datetime('now'), readfile(@nav)),
+                               ('PRODUCTION', 'ValdaZa', 'ACTIVE', datetime('now'), readfile(@exe));"
+bin="$(setting LOCALBIN)${server}_$database"
+mkdir -p "$bin"
+cp $nav "$bin/SMXNAV.DLL"
+
+export MONO_IOMAP=all PATH=$PWD/stubs:$PATH
+if [ -n "${DISPLAY:-}" ]; then mono $out/ValdaZa.exe "$@"; else xvfb-run -a mono $out/ValdaZa.exe "$@"; fi
