@@ -1,5 +1,3 @@
-Imports Mono.Data.Sqlite
-
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
@@ -14,15 +12,19 @@ Public Class SqlStandIn
     Private ReadOnly Server As Process
 
     Public Sub New()
-        Dim lListener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-        lListener.Start()
-        Dim lPort As Integer = CType(lListener.LocalEndpoint, Net.IPEndPoint).Port
-        lListener.Stop()
+        Dim lPort As Integer = FreePort()
         Server = Process.Start(New ProcessStartInfo("mono", String.Join(" ", Here("SqlServer.exe"), lPort, DbFile, Here("Mellafen.sql"))) With {.UseShellExecute = False, .RedirectStandardOutput = True})
         Server.StandardOutput.ReadLine()
         CNN = "server=127.0.0.1," & lPort & ";database=Mellafen;uid=sa;pwd=x;"
         Seed("CREATE TABLE People (N varchar(50), X int); CREATE TABLE JobLog (JobID int PRIMARY KEY, Note varchar(50))")
     End Sub
+
+    Public Shared Function FreePort() As Integer
+        Dim lListener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        lListener.Start()
+        FreePort = CType(lListener.LocalEndpoint, Net.IPEndPoint).Port
+        lListener.Stop()
+    End Function
 
     Public Shared Function Here(ByVal pFile As String) As String
         Return IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, pFile)

@@ -1,5 +1,3 @@
-Imports System.Data.SqlClient
-
 <Collection("SQL")>
 Public Class SqlTests
 

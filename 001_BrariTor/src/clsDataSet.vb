@@ -1,5 +1,3 @@
-Imports System.Data.SqlClient
-
 ''' <summary>
 ''' Fills one named table from a query on the caller's connection and transaction.
 ''' </summary>

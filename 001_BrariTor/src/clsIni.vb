@@ -1,5 +1,3 @@
-Imports System.Collections.Specialized
-
 ''' <summary>
 ''' Reads and writes a Windows style INI file: [Section] lines followed by Key=Value lines. Section
 ''' and key names match without regard to case.

@@ -3,7 +3,8 @@ Public Class frmBTErr
 
     Public pProc As String
     ''' <summary>
-    ''' This is set by Retry or the countdown and cleared by Cancel; Ignore leaves it unchanged.
+    ''' This and pRtn = "RETRY" are set by Retry or the countdown, and both are cleared by Cancel;
+    ''' Ignore leaves this unchanged and sets pRtn to "IGNORE".
     ''' </summary>
     Public flgRetry As Boolean
 
@@ -119,6 +120,7 @@ Public Class frmBTErr
         Me.flgWait = False
     End Sub
     Private Sub cmdCancel_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdCancel.Click
+        pRtn = ""
         Me.flgRetry = False
         Me.flgWait = False
         System.Windows.Forms.Application.Exit()
@@ -139,6 +141,7 @@ Public Class frmBTErr
             timRetry.Enabled = True
         Else
             Status.Text = "Retrying"
+            pRtn = "RETRY"
             flgRetry = True
             flgWait = False
         End If

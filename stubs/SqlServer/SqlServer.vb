@@ -1,13 +1,6 @@
 ' Stand-in for SQL Server, not SQL Server itself: it speaks enough TDS 7.4 for Mono's SqlClient
 ' and hands each statement on to SQLite, which does the real work.
 ' mono SqlServer.exe <port> <sqlite file> [<.sql file>...]
-Imports System.IO
-Imports System.Net
-Imports System.Net.Sockets
-Imports System.Text
-Imports System.Text.RegularExpressions
-Imports System.Threading
-Imports Mono.Data.Sqlite
 
 Module SqlServer
 
