@@ -35,7 +35,7 @@ Public Class SqlTests
 
     <Fact>
     Public Sub OpenCEH_RaisesToCaller()
-        Assert.Throws(Of SqlException)(Function() New clsCNN(Db.CNN).Open_CEH("SELECT Nothing FROM People"))
+        Assert.Throws(Of SqlException)(Function() New clsCNN(Db.CNN).Open_CEH("SELECT NoSuchColumn FROM People"))
         Assert.False(cFrmBTErr.Visible)
     End Sub
 
