@@ -25,5 +25,5 @@ bin="$(setting LOCALBIN)${server}_$database"
 mkdir -p "$bin"
 cp $nav "$bin/SMXNAV.DLL"
 
-export MONO_IOMAP=all PATH=$PWD/stubs:$PATH
+export winbootdir=$PWD/$out MONO_IOMAP=all PATH=$PWD/stubs:$PATH
 if [ -n "${DISPLAY:-}" ]; then mono $out/ValdaZa.exe "$@"; else xvfb-run -a mono $out/ValdaZa.exe "$@"; fi
