@@ -8,7 +8,7 @@ Public Class clsIni
     Private Sections As New OrderedDictionary(StringComparer.OrdinalIgnoreCase)
 
     ''' <summary>
-    ''' The file is opened directly, as Mono's File.Exists does not map "\" the way opening does.
+    ''' Reads the file by opening it directly; False when it can't be read.
     ''' </summary>
     Public Function LoadFile(ByVal pFile As String, ByVal pMsg As Boolean) As Boolean
         Dim lSection As OrderedDictionary = Nothing
