@@ -13,6 +13,9 @@ cnn=$(setting CNN)
 server=$(sed -n 's/.*server=\([^;]*\);.*/\1/p' <<< "$cnn")
 database=$(sed -n 's/.*database=\([^;]*\);.*/\1/p' <<< "$cnn")
 
+# A second start uses the stand-in that already answers on that port.
+trap 'rm -rf "$work"' EXIT
+if ! (: > "/dev/tcp/127.0.0.1/${server#*,}") 2> /dev/null; then
 mono stubs/SqlServer/bin/Debug/net48/SqlServer.exe "${server#*,}" "$work/Mellafen.db" 002_ValdaZa/sql/Mellafen.sql &
 sqlpid=$!
 trap 'kill $sqlpid 2>/dev/null; rm -rf "$work"' EXIT
@@ -24,6 +27,10 @@ sqlite3 "$work/Mellafen.db" ".parameter set @user '$(setting LASTUSER)'" ".param
 bin="$(setting LOCALBIN)${server}_$database"
 mkdir -p "$bin"
 cp $nav "$bin/SMXNAV.DLL"
+fi
 
+# Mono names a process after its runtime binary, so the loader runs through a copy named ValdaZa,
+# which its single-instance check counts.
+cp "$(readlink -f "$(command -v mono)")" "$work/ValdaZa"
 export winbootdir=$PWD/$out MONO_IOMAP=all PATH=$PWD/stubs:$PATH
-if [ -n "${DISPLAY:-}" ]; then mono $out/ValdaZa.exe "$@"; else xvfb-run -a mono $out/ValdaZa.exe "$@"; fi
+if [ -n "${DISPLAY:-}" ]; then "$work/ValdaZa" $out/ValdaZa.exe "$@"; else xvfb-run -a "$work/ValdaZa" $out/ValdaZa.exe "$@"; fi

@@ -23,12 +23,18 @@ Public Class LoaderTests
 
     ''' <summary>
     ''' Runs a copy of the loader beside the test's Mellafen.ini until pDone holds, then ends it.
+    ''' Mono names a process after its runtime binary, so the loader runs through a copy of it
+    ''' named ValdaZa, which the loader's single-instance check counts.
     ''' </summary>
     Private Function RunLoader(ByVal pDone As Func(Of Boolean), ParamArray pArgs() As String) As Boolean
-        For Each lFile As String In IO.Directory.GetFiles(SqlStandIn.Here(""), "System.*.dll").Concat({SqlStandIn.Here("ValdaZa.exe"), SqlStandIn.Here("BrariTor.dll")})
-            IO.File.Copy(lFile, IO.Path.Combine(Dir, IO.Path.GetFileName(lFile)), True)
-        Next
-        Dim lInfo As New ProcessStartInfo("mono", """" & IO.Path.Combine(Dir, "ValdaZa.exe") & """ " & String.Join(" ", pArgs)) With {.UseShellExecute = False}
+        Dim lRuntime As String = IO.Path.Combine(Dir, "ValdaZa")
+        If Not IO.File.Exists(lRuntime) Then
+            For Each lFile As String In IO.Directory.GetFiles(SqlStandIn.Here(""), "System.*.dll").Concat({SqlStandIn.Here("ValdaZa.exe"), SqlStandIn.Here("BrariTor.dll")})
+                IO.File.Copy(lFile, IO.Path.Combine(Dir, IO.Path.GetFileName(lFile)))
+            Next
+            IO.File.Copy(Shell("sh", "-c ""readlink -f $(command -v mono)""").Trim(), lRuntime)
+        End If
+        Dim lInfo As New ProcessStartInfo(lRuntime, """" & IO.Path.Combine(Dir, "ValdaZa.exe") & """ " & String.Join(" ", pArgs)) With {.UseShellExecute = False}
         lInfo.EnvironmentVariables("MONO_IOMAP") = "all"
         Using lLoader As Process = Process.Start(lInfo)
             Try
@@ -39,6 +45,7 @@ Public Class LoaderTests
                 Return False
             Finally
                 lLoader.Kill()
+                lLoader.WaitForExit()
             End Try
         End Using
     End Function
@@ -49,6 +56,27 @@ Public Class LoaderTests
         IO.Directory.CreateDirectory(BinDir)
         IO.File.Copy(SqlStandIn.Here("SMXNAV.dll"), IO.Path.Combine(BinDir, "SMXNAV.DLL"))
         Assert.True(RunLoader(Function() Shell("xwininfo", "-root -tree").Contains("""Mellafen Clinical Navigator""")))
+    End Sub
+
+    ''' <summary>
+    ''' Without MULTISESSION a second loader beside the same INI shows its message box (captioned
+    ''' ValdaZa, with OK) while the first keeps the only navigator.
+    ''' </summary>
+    <Fact>
+    Public Sub SecondLoader_WithoutMultiSession_SaysAlreadyRunning()
+        Dim lWindows As Func(Of String()) = Function() Shell("xwininfo", "-root -tree").Split(CChar(vbLf))
+        Dim lNavigators As Func(Of Integer) = Function() lWindows().Count(Function(w) w.Contains("""Mellafen Clinical Navigator"""))
+        Dim lSaid As Boolean
+        WriteIni("NOBODY", "NO", "MULTISESSION=NO")
+        IO.Directory.CreateDirectory(BinDir)
+        IO.File.Copy(SqlStandIn.Here("SMXNAV.dll"), IO.Path.Combine(BinDir, "SMXNAV.DLL"))
+        Assert.True(RunLoader(Function()
+                                  If lNavigators() <> 1 Then Return False
+                                  lSaid = RunLoader(Function() lWindows().Any(Function(w) w.Contains("""ValdaZa"": ()")) AndAlso
+                                                               lWindows().Any(Function(w) w.Contains("""OK"": ()"))) AndAlso lNavigators() = 1
+                                  Return True
+                              End Function))
+        Assert.True(lSaid)
     End Sub
 
     <Fact>
