@@ -13,13 +13,15 @@ cnn=$(setting CNN)
 server=$(sed -n 's/.*server=\([^;]*\);.*/\1/p' <<< "$cnn")
 database=$(sed -n 's/.*database=\([^;]*\);.*/\1/p' <<< "$cnn")
 
+answers() { (: > "/dev/tcp/127.0.0.1/${server#*,}") 2> /dev/null; }
+
 # A second start uses the stand-in that already answers on that port.
 trap 'rm -rf "$work"' EXIT
-if ! (: > "/dev/tcp/127.0.0.1/${server#*,}") 2> /dev/null; then
+if ! answers; then
 mono stubs/SqlServer/bin/Debug/net48/SqlServer.exe "${server#*,}" "$work/Mellafen.db" 002_ValdaZa/sql/Mellafen.sql &
 sqlpid=$!
 trap 'kill $sqlpid 2>/dev/null; rm -rf "$work"' EXIT
-until (: > "/dev/tcp/127.0.0.1/${server#*,}") 2> /dev/null; do sleep 0.2; done
+until answers; do sleep 0.2; done
 sqlite3 "$work/Mellafen.db" ".parameter set @user '$(setting LASTUSER)'" ".parameter set @nav '$nav'" ".parameter set @exe '$out/ValdaZa.exe'" \
   "INSERT INTO SecUser (UserID, BinPath) VALUES (@user, 'PRODUCTION');
    INSERT INTO Programs VALUES ('PRODUCTION', 'SMXNAV', 'ACTIVE', datetime('now'), readfile(@nav)),

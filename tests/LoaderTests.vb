@@ -64,16 +64,17 @@ Public Class LoaderTests
     ''' </summary>
     <Fact>
     Public Sub SecondLoader_WithoutMultiSession_SaysAlreadyRunning()
-        Dim lWindows As Func(Of String()) = Function() Shell("xwininfo", "-root -tree").Split(CChar(vbLf))
-        Dim lNavigators As Func(Of Integer) = Function() lWindows().Count(Function(w) w.Contains("""Mellafen Clinical Navigator"""))
+        Dim lNavigators As Func(Of Integer) = Function() Shell("xwininfo", "-root -tree").Split(CChar(vbLf)).Count(Function(w) w.Contains("""Mellafen Clinical Navigator"""))
         Dim lSaid As Boolean
         WriteIni("NOBODY", "NO", "MULTISESSION=NO")
         IO.Directory.CreateDirectory(BinDir)
         IO.File.Copy(SqlStandIn.Here("SMXNAV.dll"), IO.Path.Combine(BinDir, "SMXNAV.DLL"))
         Assert.True(RunLoader(Function()
                                   If lNavigators() <> 1 Then Return False
-                                  lSaid = RunLoader(Function() lWindows().Any(Function(w) w.Contains("""ValdaZa"": ()")) AndAlso
-                                                               lWindows().Any(Function(w) w.Contains("""OK"": ()"))) AndAlso lNavigators() = 1
+                                  lSaid = RunLoader(Function()
+                                                        Dim lTree As String = Shell("xwininfo", "-root -tree")
+                                                        Return lTree.Contains("""ValdaZa"": ()") AndAlso lTree.Contains("""OK"": ()")
+                                                    End Function) AndAlso lNavigators() = 1
                                   Return True
                               End Function))
         Assert.True(lSaid)
