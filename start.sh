@@ -21,8 +21,9 @@ if ! answers; then
 mono stubs/SqlServer/bin/Debug/net48/SqlServer.exe "${server#*,}" "$work/Mellafen.db" 002_ValdaZa/sql/Mellafen.sql &
 sqlpid=$!
 trap 'kill $sqlpid 2>/dev/null; rm -rf "$work"' EXIT
+# The probe's own connection opens the database in the stand-in for a moment, so sqlite3 waits on it.
 until answers; do sleep 0.2; done
-sqlite3 "$work/Mellafen.db" ".parameter set @user '$(setting LASTUSER)'" ".parameter set @nav '$nav'" ".parameter set @exe '$out/ValdaZa.exe'" \
+sqlite3 "$work/Mellafen.db" ".timeout 5000" ".parameter set @user '$(setting LASTUSER)'" ".parameter set @nav '$nav'" ".parameter set @exe '$out/ValdaZa.exe'" \
   "INSERT INTO SecUser (UserID, BinPath) VALUES (@user, 'PRODUCTION');
    INSERT INTO Programs VALUES ('PRODUCTION', 'SMXNAV', 'ACTIVE', datetime('now'), readfile(@nav)),
                                ('PRODUCTION', 'ValdaZa', 'ACTIVE', datetime('now'), readfile(@exe));"
