@@ -50,6 +50,38 @@ Public Class SqlTests
         Assert.Equal(New Object() {"first", "reopened"}, lCNN.Open("SELECT Note FROM JobLog ORDER BY JobID").Tables(0).Rows.Cast(Of DataRow).Select(Function(r) r(0)).ToArray())
     End Sub
 
+    ''' <summary>
+    ''' The stand-in answers a lock held past its 5-second wait as a deadlock, so a lock held for
+    ''' 12 seconds fails two tries of a call and lets the third through. Cancel is pressed if the
+    ''' error form shows.
+    ''' </summary>
+    <Fact>
+    Public Sub ExecuteAndOpen_RetryTwoDeadlocksQuotingOnce()
+        Dim lCNN As New clsCNN(Db.CNN)
+        Dim lCancel As New Timer With {.Interval = 200}
+        AddHandler lCancel.Tick, Sub() If cFrmBTErr.Visible Then cFrmBTErr.cmdCancel.PerformClick()
+        lCancel.Start()
+        Try
+            Lock(12000)
+            lCNN.Execute("INSERT INTO People (N, X) VALUES ('O''Brien', 7)")
+            Lock(12000)
+            Assert.Equal(1, lCNN.Open("SELECT X FROM People WHERE N = 'O'Brien' and X = 7").Tables(0).Rows.Count)
+        Finally
+            lCancel.Stop()
+            cFrmBTErr = New frmBTErr
+        End Try
+    End Sub
+
+    Private Sub Lock(ByVal pMs As Integer)
+        Dim lDb As New SqliteConnection("Data Source=" & Db.DbFile)
+        lDb.Open()
+        Call New SqliteCommand("BEGIN EXCLUSIVE", lDb).ExecuteNonQuery()
+        Call New Threading.Thread(Sub()
+                                      Threading.Thread.Sleep(pMs)
+                                      lDb.Dispose()
+                                  End Sub).Start()
+    End Sub
+
     <Fact>
     Public Sub RowGet_GivesFirstRowOrNothing()
         Db.Seed("INSERT INTO SecUser (UserID, BinPath) VALUES (@p0, @p1)", "ROWGET", "TEST")

@@ -116,10 +116,10 @@ L0:
     Dim Trys As Integer
     On Error GoTo L1
     Dim adsTEMP As System.Data.SqlClient.SqlDataAdapter = New System.Data.SqlClient.SqlDataAdapter(pSQL, gCNN)
-L0:
     If pFixQuote Then
       pSQL = FixQuote(pSQL)
     End If
+L0:
     adsTEMP.SelectCommand.CommandText = pSQL
     adsTEMP.SelectCommand.CommandTimeout = pTimeOut
     adsTEMP.Fill(ds)
@@ -130,17 +130,17 @@ L1:
     If Err.Description.IndexOf("deadlock victim") > -1 And Trys <= 1 Then
       Trys += 1
       Threading.Thread.Sleep(500)
-      GoTo L0
+      Resume L0
     End If
     If Err.Description.IndexOf("open datareader") > -1 And Trys <= 1 Then
       Trys += 1
       Threading.Thread.Sleep(500)
-      GoTo L0
+      Resume L0
     End If
     If Err.Description.IndexOf("ExecuteReader") > -1 And Trys <= 1 Then
       Trys += 1
       Threading.Thread.Sleep(500)
-      GoTo L0
+      Resume L0
     End If
     cFrmBTErr.ErrorEvent("", 6, "", "", "", 0, "SQL=" & pSQL)
     Select Case cFrmBTErr.pRtn
@@ -274,20 +274,20 @@ L1:
     If Err.Description.IndexOf("deadlock victim") > -1 And Trys <= 1 Then
       Trys += 1
       Threading.Thread.Sleep(500)
-      GoTo L0
+      Resume L0
     End If
     ' Waits 3 seconds per try, and Trys <= 2 allows up to three retries, counted together with the
     ' deadlock case.
     If Err.Description.IndexOf("There is already an open DataReader associated with this Connection") > -1 And Trys <= 2 Then
       Trys += 1
       Threading.Thread.Sleep(3000)
-      GoTo L0
+      Resume L0
     End If
     If Err.Description.IndexOf("ExecuteNonQuery requires an open and available Connection") > -1 And Trys <= 2 Then
       Trys += 1
       Threading.Thread.Sleep(3000)
       ReOpen()
-      GoTo L0
+      Resume L0
     End If
     ' A duplicate JobLog row is dropped with no error shown.
     If Err.Description.IndexOf("Cannot insert duplicate key in object 'dbo.JobLog'") > -1 Then
