@@ -84,6 +84,8 @@ Public Class clsCN
 Not_Found:
 
         '*********************** END NETWORK ERROR
+        ' Ends a lookup error's handling, so that a later failure goes to ErrHandler.
+        On Error GoTo -1
         On Error GoTo ErrHandler
         gCNNStr = pConnectionString
 

@@ -60,6 +60,8 @@ Public Class clsCNN
       End If
     End If
 L0:
+    ' Ends a lookup error's handling, so that a failed Open goes to L1.
+    On Error GoTo -1
     On Error GoTo L1
     gCNNStr = pConnectionString
     gCNN.ConnectionString = pConnectionString
