@@ -56,7 +56,8 @@ Public Class frmBTErr
         lblRecovery.Text = pRecovery
 
         ' At most five caller frames are listed, stopping at the first type whose name starts with
-        ' "Unsafe".
+        ' "Unsafe". An earlier error's frames are cleared first.
+        lvStack.Items.Clear()
         For pPosition = 1 To 5
             Frame = StackTrace.GetFrame(pPosition)
             If Strings.Left(Frame.GetMethod.ReflectedType.Name, 6) = "Unsafe" Then Exit For
