@@ -114,10 +114,13 @@ Public Class frmNetworkError
 
     Private Sub frmNetworkError_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles Me.Closing
 
-        ' Every close request runs one more probe, so a Close after a successful probe checks the
-        ' connection again and advances RetryCount a second time.
+        ' Every close request runs one more probe with the timer stopped, so a Close after a
+        ' successful probe checks the connection again and advances RetryCount a second time, and
+        ' a cancelled close goes on probing.
+        timCheckNetwork.Enabled = False
         If NetworkUp() = False Then
             e.Cancel = True
+            timCheckNetwork.Enabled = True
         End If
 
     End Sub
