@@ -118,6 +118,10 @@ ErrHandler:
     End Sub
 
     Private Sub NetworkError_Show()
+        ' Waits for the caller's Suspend, so that the Resume below always finds it suspended.
+        Do Until (currentThread.ThreadState And Threading.ThreadState.Suspended) = Threading.ThreadState.Suspended
+            Thread.Sleep(10)
+        Loop
         fNetworkError.ShowDialog()
         Select Case fNetworkError.Action
             Case frmNetworkError.Actions.Retry
