@@ -88,7 +88,7 @@ Module modMain
 		lUpdate = False
 
 		If System.IO.File.Exists(lFileName) Then
-            If Format(lProgramDate, "MM/dd/yy hh:mm") <> Format(FileDateTime(lFileName), "MM/dd/yy hh:mm") Then
+            If Format(lProgramDate, "MM/dd/yy HH:mm") <> Format(FileDateTime(lFileName), "MM/dd/yy HH:mm") Then
                 lUpdate = True
             End If
         Else
@@ -125,7 +125,7 @@ Module modMain
 			Dim lDirInfo As New DirectoryInfo(lFileName)
 			Dim lDirSec As DirectorySecurity = lDirInfo.GetAccessControl()
 
-			lDirSec.AddAccessRule(New FileSystemAccessRule(New System.Security.Principal.SecurityIdentifier(System.Security.Principal.WellKnownSidType.WorldSid, Nothing), FileSystemRights.FullControl, InheritanceFlags.ContainerInherit Or InheritanceFlags.ObjectInherit, PropagationFlags.NoPropagateInherit, AccessControlType.Allow))
+			lDirSec.AddAccessRule(New FileSystemAccessRule(New System.Security.Principal.SecurityIdentifier(System.Security.Principal.WellKnownSidType.WorldSid, Nothing), FileSystemRights.ReadAndExecute, InheritanceFlags.ContainerInherit Or InheritanceFlags.ObjectInherit, PropagationFlags.NoPropagateInherit, AccessControlType.Allow))
 
 			lDirInfo.SetAccessControl(lDirSec)
 
@@ -182,7 +182,7 @@ ErrorHandler:
             Dim lDirInfo As New DirectoryInfo(BATPath)
             Dim lDirSec As DirectorySecurity = lDirInfo.GetAccessControl()
 
-            lDirSec.AddAccessRule(New FileSystemAccessRule(New System.Security.Principal.SecurityIdentifier(System.Security.Principal.WellKnownSidType.WorldSid, Nothing), FileSystemRights.FullControl, InheritanceFlags.ContainerInherit Or InheritanceFlags.ObjectInherit, PropagationFlags.NoPropagateInherit, AccessControlType.Allow))
+            lDirSec.AddAccessRule(New FileSystemAccessRule(New System.Security.Principal.SecurityIdentifier(System.Security.Principal.WellKnownSidType.WorldSid, Nothing), FileSystemRights.ReadAndExecute, InheritanceFlags.ContainerInherit Or InheritanceFlags.ObjectInherit, PropagationFlags.NoPropagateInherit, AccessControlType.Allow))
             lDirInfo.SetAccessControl(lDirSec)
 
             Dim mystartinfo As ProcessStartInfo = New ProcessStartInfo()
@@ -228,7 +228,7 @@ ErrorHandler:
             Dim lDirInfo As New DirectoryInfo(BATPath)
             Dim lDirSec As DirectorySecurity = lDirInfo.GetAccessControl()
 
-            lDirSec.AddAccessRule(New FileSystemAccessRule(New System.Security.Principal.SecurityIdentifier(System.Security.Principal.WellKnownSidType.WorldSid, Nothing), FileSystemRights.FullControl, InheritanceFlags.ContainerInherit Or InheritanceFlags.ObjectInherit, PropagationFlags.NoPropagateInherit, AccessControlType.Allow))
+            lDirSec.AddAccessRule(New FileSystemAccessRule(New System.Security.Principal.SecurityIdentifier(System.Security.Principal.WellKnownSidType.WorldSid, Nothing), FileSystemRights.ReadAndExecute, InheritanceFlags.ContainerInherit Or InheritanceFlags.ObjectInherit, PropagationFlags.NoPropagateInherit, AccessControlType.Allow))
             lDirInfo.SetAccessControl(lDirSec)
 
             Shell(BATPath, vbHide, True)
