@@ -96,6 +96,8 @@ Public Class LoaderTests
         ValdaZa.modMain.ServerDetails_Initialize("uid=sa;database=Nav;server=host,1433;pwd=x;")
         Assert.Equal("host,1433", ValdaZa.modMain.gServer)
         Assert.Equal("Nav", ValdaZa.modMain.gDatabase)
+        ValdaZa.modMain.ServerDetails_Initialize("database=Nav;server=host")
+        Assert.Equal("host", ValdaZa.modMain.gServer)
     End Sub
 
     ''' <summary>

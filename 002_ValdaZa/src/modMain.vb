@@ -20,12 +20,12 @@ Module modMain
         Dim EndPos As Integer
 
         StartPos = InStr(pCNN, "server=")
-        EndPos = InStr(StartPos, pCNN, ";")
+        EndPos = InStr(StartPos, pCNN & ";", ";")
 
         gServer = Mid(pCNN, StartPos + 7, EndPos - StartPos - 7)
 
         StartPos = InStr(pCNN, "database=")
-        EndPos = InStr(StartPos, pCNN, ";")
+        EndPos = InStr(StartPos, pCNN & ";", ";")
         gDatabase = Mid(pCNN, StartPos + 9, EndPos - StartPos - 9)
     End Sub
 
