@@ -5,7 +5,7 @@
 set -euo pipefail
 cd "$(dirname "$0")"
 dotnet build Mellafen.slnx -nologo -v q
-out=002_ValdaZa/src/bin/Debug/net48
+out=ValdaZa/src/bin/Debug/net48
 nav=stubs/SMXNAV/bin/Debug/net48/SMXNAV.dll
 work=$(mktemp -d)
 setting() { sed -n "s/^$1=//p" $out/Mellafen.ini | head -1 | tr -d '\r'; }
@@ -18,7 +18,7 @@ answers() { (: > "/dev/tcp/127.0.0.1/${server#*,}") 2> /dev/null; }
 # A second start uses the stand-in that already answers on that port.
 trap 'rm -rf "$work"' EXIT
 if ! answers; then
-mono stubs/SqlServer/bin/Debug/net48/SqlServer.exe "${server#*,}" "$work/Mellafen.db" 002_ValdaZa/sql/Mellafen.sql &
+mono stubs/SqlServer/bin/Debug/net48/SqlServer.exe "${server#*,}" "$work/Mellafen.db" ValdaZa/sql/Mellafen.sql &
 sqlpid=$!
 trap 'kill $sqlpid 2>/dev/null; rm -rf "$work"' EXIT
 # The probe's own connection opens the database in the stand-in for a moment, so sqlite3 waits on it.
