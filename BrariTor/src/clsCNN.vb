@@ -18,19 +18,18 @@ Public Class clsCNN
     ' The form is created on first use so every handler below can show it.
     If cFrmBTErr Is Nothing Then cFrmBTErr = New frmBTErr
     If Not pBatchMode Then
-      On Error GoTo L1
+      On Error GoTo ErrHandler
     End If
     gBatchMode = pBatchMode
-    ' This overrides the handler set above, so a failed address lookup skips to L0 and connects
-    ' with the string as it stands.
-    On Error GoTo L0
+    ' This overrides the handler set above, so a failed address lookup skips to Not_Found and
+    ' connects with the string as it stands.
+    On Error GoTo Not_Found
 
     Dim pBELVALIA_IP As Boolean
     ' On a machine that has a 192.168.70 address, the external server addresses are swapped for
     ' the internal ones.
     If InStr(pConnectionString, "203.0.113", CompareMethod.Binary) > 0 Then
       Dim HostInfo As System.Net.IPHostEntry = System.Net.Dns.Resolve(System.Net.Dns.GetHostName)
-      Dim i As Integer
       Dim iA As Integer
       For iA = 0 To UBound(HostInfo.AddressList)
         Dim IpAddress As System.Net.IPAddress = HostInfo.AddressList(iA)
@@ -59,15 +58,15 @@ Public Class clsCNN
         pConnectionString = Replace(pConnectionString, "192.168.70.6", "203.0.113.106")
       End If
     End If
-L0:
-    ' Ends a lookup error's handling, so that a failed Open goes to L1.
+Not_Found:
+    ' Ends a lookup error's handling, so that a failed Open goes to ErrHandler.
     On Error GoTo -1
-    On Error GoTo L1
+    On Error GoTo ErrHandler
     gCNNStr = pConnectionString
     gCNN.ConnectionString = pConnectionString
     gCNN.Open()
     Exit Sub
-L1:
+ErrHandler:
     cFrmBTErr.pProc = "clsCNN:New"
     ' Passwords are masked before display, so "Pwd=abc;" becomes "Pwd=*****;".
     cFrmBTErr.ErrorEvent("", 6, "Error connecting to SQL database pConnectionString = (" & System.Text.RegularExpressions.Regex.Replace(pConnectionString & "", "(Password|Pwd)\s*=[^;]*", "$1=*****", System.Text.RegularExpressions.RegexOptions.IgnoreCase) & ")",
@@ -90,7 +89,7 @@ L1:
                        Optional pAutoRetry As Long = 0) As System.Data.DataSet
     Dim adsTEMP As System.Data.SqlClient.SqlDataAdapter = New System.Data.SqlClient.SqlDataAdapter(pSQL, gCNN)
     Dim ds As System.Data.DataSet = New System.Data.DataSet
-    On Error GoTo L0
+    On Error GoTo ErrHandler
     If pFixQuote Then
       pSQL = FixQuote(pSQL)
     End If
@@ -98,7 +97,7 @@ L1:
     adsTEMP.SelectCommand.CommandTimeout = pTimeOut
     adsTEMP.Fill(ds)
     Return ds
-L0:
+ErrHandler:
     cFrmBTErr.ErrorEvent("", 6, "", "", "", pAutoRetry, "SQL=" & pSQL)
     Select Case cFrmBTErr.pRtn
       Case "RETRY"
@@ -116,33 +115,33 @@ L0:
   Public Function Open(pSQL As String, Optional pTimeOut As Integer = 60, Optional pFixQuote As Boolean = True) As System.Data.DataSet
     Dim ds As System.Data.DataSet = New System.Data.DataSet
     Dim Trys As Integer
-    On Error GoTo L1
+    On Error GoTo ErrHandler
     Dim adsTEMP As System.Data.SqlClient.SqlDataAdapter = New System.Data.SqlClient.SqlDataAdapter(pSQL, gCNN)
     If pFixQuote Then
       pSQL = FixQuote(pSQL)
     End If
-L0:
+RunQuery:
     adsTEMP.SelectCommand.CommandText = pSQL
     adsTEMP.SelectCommand.CommandTimeout = pTimeOut
     adsTEMP.Fill(ds)
     Return ds
-L1:
+ErrHandler:
     ' The counter is shared by all three cases, and Trys <= 1 allows two retries, so there are at
     ' most three attempts 500 ms apart.
     If Err.Description.IndexOf("deadlock victim") > -1 And Trys <= 1 Then
       Trys += 1
       Threading.Thread.Sleep(500)
-      Resume L0
+      Resume RunQuery
     End If
     If Err.Description.IndexOf("open datareader") > -1 And Trys <= 1 Then
       Trys += 1
       Threading.Thread.Sleep(500)
-      Resume L0
+      Resume RunQuery
     End If
     If Err.Description.IndexOf("ExecuteReader") > -1 And Trys <= 1 Then
       Trys += 1
       Threading.Thread.Sleep(500)
-      Resume L0
+      Resume RunQuery
     End If
     cFrmBTErr.ErrorEvent("", 6, "", "", "", 0, "SQL=" & pSQL)
     Select Case cFrmBTErr.pRtn
@@ -176,7 +175,7 @@ L1:
   Public Function OpenSchema(pSQL As String, Optional pTimeOut As Integer = 60, Optional pFixQuote As Boolean = True) As System.Data.DataSet
     Dim adsTEMP As System.Data.SqlClient.SqlDataAdapter = New System.Data.SqlClient.SqlDataAdapter(pSQL, gCNN)
     Dim ds As System.Data.DataSet = New System.Data.DataSet
-    On Error GoTo L0
+    On Error GoTo ErrHandler
     If pFixQuote Then
       pSQL = FixQuote(pSQL)
     End If
@@ -185,7 +184,7 @@ L1:
     ' Returns the table structure only, with no rows.
     adsTEMP.FillSchema(ds, System.Data.SchemaType.Mapped)
     Return ds
-L0:
+ErrHandler:
     cFrmBTErr.ErrorEvent("", 6, "", "", "", 0, "SQL=" & pSQL)
     Select Case cFrmBTErr.pRtn
       Case "RETRY"
@@ -256,40 +255,40 @@ L0:
   Public Sub Execute(pSQL As String)
     ' In batch mode there is no handler, so errors go to the caller.
     If Not gBatchMode Then
-      On Error GoTo L1
+      On Error GoTo ErrHandler
     End If
-    Dim ccc As System.Data.SqlClient.SqlCommand
+    Dim cmd As System.Data.SqlClient.SqlCommand
     ' Records the step reached, which is reported with the SQL if the command fails.
     Dim Stage As String
-L0:
+RunCommand:
     Stage = "Declare"
-    ccc = New System.Data.SqlClient.SqlCommand(pSQL, gCNN)
+    cmd = New System.Data.SqlClient.SqlCommand(pSQL, gCNN)
     Stage = "Timeout"
-    ccc.CommandTimeout = gCommandTimeout
+    cmd.CommandTimeout = gCommandTimeout
     Stage = "Run command"
-    ccc.ExecuteNonQuery()
+    cmd.ExecuteNonQuery()
     Stage = "Dispose"
-    ccc.Dispose()
+    cmd.Dispose()
     Exit Sub
-L1:
+ErrHandler:
     Dim Trys As Integer
     If Err.Description.IndexOf("deadlock victim") > -1 And Trys <= 1 Then
       Trys += 1
       Threading.Thread.Sleep(500)
-      Resume L0
+      Resume RunCommand
     End If
     ' Waits 3 seconds per try, and Trys <= 2 allows up to three retries, counted together with the
     ' deadlock case.
     If Err.Description.IndexOf("There is already an open DataReader associated with this Connection") > -1 And Trys <= 2 Then
       Trys += 1
       Threading.Thread.Sleep(3000)
-      Resume L0
+      Resume RunCommand
     End If
     If Err.Description.IndexOf("ExecuteNonQuery requires an open and available Connection") > -1 And Trys <= 2 Then
       Trys += 1
       Threading.Thread.Sleep(3000)
       ReOpen()
-      Resume L0
+      Resume RunCommand
     End If
     ' A duplicate JobLog row is dropped with no error shown.
     If Err.Description.IndexOf("Cannot insert duplicate key in object 'dbo.JobLog'") > -1 Then
