@@ -148,7 +148,7 @@ ErrHandler:
         Dim nextIdx As Integer
         Dim strCompare() As String = Split("(|)|AS|AND|OR|GROUP|WHERE|HAVING|=|<|>|,|'", "|")
         Dim strComp As String
-        Dim intLen As String
+        Dim intLen As Integer
         Dim intChk As Integer
         Do While lngIdx > 0
             If blnQuoteStarted Then
