@@ -18,7 +18,6 @@ Public Class frmBTErr
     Public Sub ErrorEvent(Optional ByVal pQuickError As String = "", Optional ByVal pButton As Byte = 6, Optional ByVal pErr As String = "", Optional ByVal pDsc As String = "", Optional ByVal pRecovery As String = "", Optional ByVal pAutoRetry As Int32 = 0, Optional ByVal pExtendedDsc As String = "")
         'pButton 1=Ignore, 2-Retry, 4=Cancel Sum them for all options.
         Dim StackTrace As StackTrace
-        Dim pTxt As String
         Dim pProgram As String
         Dim pClass As String
         Dim pMethod As String
@@ -66,12 +65,6 @@ Public Class frmBTErr
             ListItem.SubItems.Add(StackTrace.GetFrame(pPosition).GetMethod.Name)
             lvStack.Items.Add(ListItem)
         Next
-
-        If pUser <> "" Then
-            pTxt = " User : " & pUser
-        Else
-            pTxt = ""
-        End If
 
         Me.Show()
 
